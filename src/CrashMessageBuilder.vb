@@ -78,8 +78,8 @@ Public Class CrashMessageBuilder
 
         ' The slow WMI and file system queries start at construction, so a later crash doesn't
         ' have to wait for all of them.
-        _asyncInitResult = _init.BeginInvoke(Nothing, Nothing)
         _assembly = mainAssembly
+        _asyncInitResult = _init.BeginInvoke(Nothing, Nothing)
     End Sub
 
     Public Sub SetSettings(settings As ApplicationSettingsBase)
@@ -230,7 +230,7 @@ Public Class CrashMessageBuilder
         Dim p As Object
         For Each p In processors
             s.Append(p.DeviceID & " ")
-            s.Append(Trim(p.Name & " "))
+            s.Append(Trim(p.Name) & " ")
             s.Append(p.MaxClockSpeed & " ")
         Next
     End Sub
@@ -393,6 +393,7 @@ Public Class CrashMessageBuilder
             s.Append(" - ")
             s.Append(settingValue.SerializedValue.ToString())
         End If
+        s.AppendLine()
     End Sub
 
     ''' <summary>

@@ -1,0 +1,5 @@
+''' <summary>
+''' The configuration that a CrashMessageBuilder is created with.
+''' </summary>
+Public Class CrashConfiguration
+End Class
