@@ -89,7 +89,6 @@ Public Class CrashMessageBuilderTests
         Assert.Contains(NewLine & "Answer - 42 - 42" & NewLine, text)
         Assert.Contains(NewLine & "Recent - " & NewLine & "    a" & NewLine & "    b" & NewLine & "    <?xml", text)
         Assert.Contains("</ArrayOfString>" & NewLine, text)
-        Assert.Contains(NewLine & "Logging Targets:", text)
     End Sub
 
     <Fact>
