@@ -378,7 +378,7 @@ Public Class CrashMessageBuilder
         Dim value As Object = settingValue.PropertyValue
         ' For an IList value, each element goes on its own indented line, followed by the
         ' serialized form.
-        If value.GetType().GetInterfaces().Contains(GetType(IList)) Then
+        If TypeOf value Is IList Then
             s.AppendLine()
             For Each o As Object In CType(value, IEnumerable)
                 s.Append("    ")
@@ -386,12 +386,12 @@ Public Class CrashMessageBuilder
                 s.AppendLine()
             Next o
             s.Append("    ")
-            s.Append(settingValue.SerializedValue.ToString())
+            s.Append(settingValue.SerializedValue)
         Else
             ' Non-list values are written as "name - value - serialized value".
-            s.Append(value.ToString())
+            s.Append(value)
             s.Append(" - ")
-            s.Append(settingValue.SerializedValue.ToString())
+            s.Append(settingValue.SerializedValue)
         End If
         s.AppendLine()
     End Sub

@@ -89,6 +89,9 @@ Public Class CrashMessageBuilderTests
         Assert.Contains(NewLine & "Answer - 42 - 42" & NewLine, text)
         Assert.Contains(NewLine & "Recent - " & NewLine & "    a" & NewLine & "    b" & NewLine & "    <?xml", text)
         Assert.Contains("</ArrayOfString>" & NewLine, text)
+
+        settings("Recent") = Nothing
+        Assert.Contains(NewLine & "Recent -  - " & NewLine, BuildReport(builder, Thrown()).Message.ToString())
     End Sub
 
     <Fact>
