@@ -304,7 +304,7 @@ Public Class CrashMessageBuilder
     End Sub
 
     Private Shared Sub AddOuterException(s As StringBuilder, ex As Exception)
-        s.Append(ex.[GetType]().ToString())
+        s.Append(ex.GetType().ToString())
         s.Append(": ")
         s.AppendLine(ex.Message)
         If ex.Source IsNot Nothing Then
@@ -434,7 +434,7 @@ Public Class CrashMessageBuilder
         Dim doc As New XDocument(New XDeclaration("1.0", "utf-8", "yes"))
         ' The current memory figures from AddCurrentSystemInfo appear only in the text report, not
         ' in this document.
-        doc.Add((
+        doc.Add(
             New XElement("CrashMessage",
                          New XElement("Header",
                                       New XElement("Message", outerException),
@@ -448,7 +448,7 @@ Public Class CrashMessageBuilder
                                       New XElement("SystemInfo", systemInfo),
                                       New XElement("ApplicationInfo", applicationSettings),
                                       New XElement("Logging",
-                                                   New XElement("LogFilePath", logFilePath))))))
+                                                   New XElement("LogFilePath", logFilePath)))))
         Return doc
     End Function
 End Class
