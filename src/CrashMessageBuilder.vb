@@ -102,8 +102,7 @@ Public Class CrashMessageBuilder
         Dim finishedArResult As CrashMessageBuilderResult =
             DirectCast(ar.AsyncState, ExceptionOcurredDelegate).EndInvoke(ar)
         _result = finishedArResult
-        Dim ea As New CrashMessageBuilderEventArgs(finishedArResult)
-        RaiseEvent CrashMessageBuildingFinished(Me, ea)
+        RaiseEvent CrashMessageBuildingFinished(Me, New CrashMessageBuilderEventArgs(finishedArResult))
     End Sub
 
     ''' <summary>
@@ -159,11 +158,10 @@ Public Class CrashMessageBuilder
     Friend Function CreateReferencedAssemblies() As StringBuilder
         ' These come from the main assembly's metadata, so referenced assemblies are listed even
         ' if they were never loaded.
-        Dim referencedAssembly As AssemblyName() = _assembly.GetReferencedAssemblies()
         Dim content As New StringBuilder
         content.AppendLine("Referenced Assemblies: ")
-        For Each referencedAs As AssemblyName In referencedAssembly
-            content.AppendLine(referencedAs.FullName)
+        For Each referencedAssembly As AssemblyName In _assembly.GetReferencedAssemblies()
+            content.AppendLine(referencedAssembly.FullName)
         Next
 
         Return content
@@ -226,9 +224,7 @@ Public Class CrashMessageBuilder
 
         ' These are late-bound calls through the winmgmts moniker, which need Option Strict Off in
         ' this file.
-        Dim processors As Object = GetObject("winmgmts:").InstancesOf("Win32_Processor")
-        Dim p As Object
-        For Each p In processors
+        For Each p As Object In GetObject("winmgmts:").InstancesOf("Win32_Processor")
             s.Append(p.DeviceID & " ")
             s.Append(Trim(p.Name) & " ")
             s.Append(p.MaxClockSpeed & " ")
@@ -286,10 +282,9 @@ Public Class CrashMessageBuilder
     Friend Shared Sub AddLoadedAssemblies(s As StringBuilder)
         ' This is the state at crash time and can include assemblies that the main assembly does
         ' not reference directly.
-        Dim asses As Assembly() = AppDomain.CurrentDomain.GetAssemblies()
         s.AppendLine("Loaded Assemblies: ")
-        For Each ass As Assembly In asses
-            s.AppendLine(ass.FullName)
+        For Each loadedAssembly As Assembly In AppDomain.CurrentDomain.GetAssemblies()
+            s.AppendLine(loadedAssembly.FullName)
         Next
     End Sub
 
@@ -367,8 +362,8 @@ Public Class CrashMessageBuilder
             Return
         End If
 
-        For Each setting As Object In _settings.PropertyValues
-            OutputOneSetting(s, DirectCast(setting, SettingsPropertyValue))
+        For Each setting As SettingsPropertyValue In _settings.PropertyValues
+            OutputOneSetting(s, setting)
         Next setting
     End Sub
 
