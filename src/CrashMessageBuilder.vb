@@ -413,16 +413,16 @@ Public Class CrashMessageBuilder
         AddApplicationSettings(applicationSettings)
         AddLogFilePath(logFilePath)
 
-        Dim outerException As String
+        Dim message As String
         If ex IsNot Nothing Then
-            outerException = ex.Message
+            message = ex.Message
         End If
 
-        Dim innerException As String
-        ' When there is no inner exception, innerException stays Nothing and InnerMessage is
+        Dim innerMessage As String
+        ' When there is no inner exception, innerMessage stays Nothing and InnerMessage is
         ' written as an empty element.
         If ex.InnerException IsNot Nothing Then
-            innerException = ex.InnerException.Message
+            innerMessage = ex.InnerException.Message
         End If
         ' ReSharper restore AssignNullToNotNullAttribute
 
@@ -432,8 +432,8 @@ Public Class CrashMessageBuilder
         doc.Add(
             New XElement("CrashMessage",
                          New XElement("Header",
-                                      New XElement("Message", outerException),
-                                      New XElement("InnerMessage", innerException)),
+                                      New XElement("Message", message),
+                                      New XElement("InnerMessage", innerMessage)),
                          New XElement("Content",
                                       New XElement("Exception", content),
                                       New XElement("LoadedAssemblies", loadedAssemblies),

@@ -113,7 +113,7 @@ Public Class CrashWindowTest
 
 
     <SuppressMessage("Microsoft.Design", "CA1065:DoNotRaiseExceptionsInUnexpectedLocations")>
-    Private ReadOnly Property Message1 As XDocument Implements ICanDisplayCrashes.Message
+    Private ReadOnly Property MessageDocument As XDocument Implements ICanDisplayCrashes.Message
         Get
             Throw New NotImplementedException()
         End Get
